@@ -22,7 +22,7 @@ Namespace MindFusion.Diagramming.Silverlight
         Public Property LinkCrossings As LinkCrossings
         Public Property LinkRouter As GridRouter
         Public Property Bounds As Rect
-        ' A percentage: the diagram is displayed at Bounds' size times ZoomFactor / 100.
+        ' A percentage of the diagram's size.
         Public Property ZoomFactor As Double = 100
 
         Public ReadOnly Property Items As IEnumerable(Of DiagramItem)
@@ -85,7 +85,7 @@ Namespace MindFusion.Diagramming.Silverlight
             End Get
         End Property
 
-        ' The links that start or end here, in the order they were made.
+        ' The links that start or end here.
         Public Function GetAllLinks() As List(Of DiagramLink)
             Return links.ToList()
         End Function

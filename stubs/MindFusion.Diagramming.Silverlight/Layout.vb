@@ -23,9 +23,11 @@ Namespace MindFusion.Diagramming.Silverlight.Layout
             Dim reached = New HashSet(Of DiagramNode)(queue)
             While queue.Count > 0
                 Dim node = queue.Dequeue()
-                For Each link In node.GetAllLinks().Where(Function(l) l.Origin Is node AndAlso reached.Add(l.Destination))
-                    depth(link.Destination) = depth(node) + 1
-                    queue.Enqueue(link.Destination)
+                For Each link In node.GetAllLinks()
+                    If link.Origin Is node AndAlso reached.Add(link.Destination) Then
+                        depth(link.Destination) = depth(node) + 1
+                        queue.Enqueue(link.Destination)
+                    End If
                 Next
             End While
             Return depth
@@ -91,7 +93,8 @@ Namespace MindFusion.Diagramming.Silverlight.Layout
             Dim layer = Depths(diagram)
             Dim bezier = LinkType = LayeredLayoutLinkType.Bezier
             Rows.Arrange(diagram, Function(n) layer(n), NodeDistance, If(bezier, LinkStyle.Bezier, LinkStyle.Polyline))
-            For Each link In diagram.Links.Where(Function(l) bezier)
+            If Not bezier Then Return
+            For Each link In diagram.Links
                 Dim a = link.ControlPoints(0), b = link.ControlPoints(1), middle = (a.Y + b.Y) / 2
                 Dim straight = StraightenLongLinks AndAlso Math.Abs(layer(link.Destination) - layer(link.Origin)) > 1
                 link.ControlPoints.InsertRange(1, If(straight, {a, b}, {New Point(a.X, middle), New Point(b.X, middle)}))
