@@ -225,7 +225,7 @@ Partial Public Class MainPage
             For Each link As DiagramLink In node.GetAllLinks()
                 Dim [next] As DiagramNode = GetOtherEnd(link, node)
 
-                ' Nodes that were already handled are skipped. Without this check, the loops in
+                ' Nodes that were already reached are skipped. Without this check, the loops in
                 ' the flow (for example clarifyDefinition back to jobDefinition) would keep the
                 ' queue filling forever.
                 If marks.ContainsKey([next]) Then
@@ -234,6 +234,7 @@ Partial Public Class MainPage
                     ' start is 0, jobDefinition 1, assessRisk 2 and planJob 3.
                     [next].LayoutTraits(HierarchicalLayoutTraits.Level) = node.LayoutTraits(HierarchicalLayoutTraits.Level) + 1
                     que.Enqueue([next])
+                    marks([next]) = True
                 End If
             Next
 

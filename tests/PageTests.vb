@@ -103,8 +103,8 @@ Public Class PageTests
         unreached.LayoutTraits(HierarchicalLayoutTraits.Level) = 7
         page.TestHierarchical()
         Assert.Equal(0, unreached.LayoutTraits(HierarchicalLayoutTraits.Level))
-        Dim steps = {"Client Job Request", "Job Definition & Brief Summary", "Assess risk & Complexity", "PLAN Job"}
-        Assert.Equal({0, 1, 2, 3}, steps.Select(Function(s) CInt(Node(s).LayoutTraits(HierarchicalLayoutTraits.Level))))
+        Dim steps = {"Client Job Request", "Job Definition & Brief Summary", "Assess risk & Complexity", "PLAN Job", "EHS 4D Accept Brief Summary"}
+        Assert.Equal({0, 1, 2, 3, 3}, steps.Select(Function(s) CInt(Node(s).LayoutTraits(HierarchicalLayoutTraits.Level))))
     End Sub
 
     <Fact>
