@@ -213,8 +213,6 @@ Partial Public Class MainPage
 
         Dim que = New Queue(Of DiagramNode)()
 
-        Dim level = 0
-
         que.Enqueue(root)
         root.LayoutTraits(HierarchicalLayoutTraits.Level) = 0
 
