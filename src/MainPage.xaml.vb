@@ -211,14 +211,14 @@ Partial Public Class MainPage
         ' used to detect cycles
         Dim marks = New Dictionary(Of DiagramNode, Boolean)()
 
-        Dim que = New Queue(Of DiagramNode)()
+        Dim queue = New Queue(Of DiagramNode)()
 
-        que.Enqueue(root)
+        queue.Enqueue(root)
         root.LayoutTraits(HierarchicalLayoutTraits.Level) = 0
 
         marks(root) = True
-        While que.Count > 0
-            Dim node As DiagramNode = que.Dequeue()
+        While queue.Count > 0
+            Dim node As DiagramNode = queue.Dequeue()
             ' assign levels to children
             For Each link As DiagramLink In node.GetAllLinks()
                 Dim [next] As DiagramNode = GetOtherEnd(link, node)
@@ -231,7 +231,7 @@ Partial Public Class MainPage
                     ' A child sits one level below the node it was reached from. For example,
                     ' start is 0, jobDefinition 1, assessRisk 2 and planJob 3.
                     [next].LayoutTraits(HierarchicalLayoutTraits.Level) = node.LayoutTraits(HierarchicalLayoutTraits.Level) + 1
-                    que.Enqueue([next])
+                    queue.Enqueue([next])
                     marks([next]) = True
                 End If
             Next
