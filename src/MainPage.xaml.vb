@@ -15,13 +15,13 @@ Partial Public Class MainPage
         InitializeComponent()
     End Sub
 
-    Private Function CreateNode(ByVal shape As Shape, ByVal s As String) As ShapeNode
+    Private Function CreateNode(ByVal shape As Shape, ByVal text As String) As ShapeNode
 
         ' Nodes are created at the origin with a size of 60 by 40. Their positions come later from
         ' whichever layout is applied.
         Dim node As ShapeNode = diagram.Factory.CreateShapeNode(0, 0, 60, 40, shape)
 
-        node.Text = s
+        node.Text = text
         Return node
     End Function
 
