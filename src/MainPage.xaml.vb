@@ -226,8 +226,7 @@ Partial Public Class MainPage
                 ' Nodes that were already reached are skipped. Without this check, the loops in
                 ' the flow (for example clarifyDefinition back to jobDefinition) would keep the
                 ' queue filling forever.
-                If marks.ContainsKey([next]) Then
-                Else
+                If Not marks.ContainsKey([next]) Then
                     ' A child sits one level below the node it was reached from. For example,
                     ' start is 0, jobDefinition 1, assessRisk 2 and planJob 3.
                     [next].LayoutTraits(HierarchicalLayoutTraits.Level) = node.LayoutTraits(HierarchicalLayoutTraits.Level) + 1
