@@ -234,9 +234,6 @@ Partial Public Class MainPage
                     marks([next]) = True
                 End If
             Next
-
-
-            marks(node) = True
         End While
     End Sub
 
